@@ -110,7 +110,7 @@ Module Module1
         On Error Resume Next
         Dim foundpos As Integer
         Dim tempstr As String
-        foundpos = InStr(startstr, Chr$(0))
+        foundpos = InStr(startstr, Chr(0))
         If foundpos Then
             tempstr = Left$(startstr, foundpos - 1)
         Else

@@ -26,8 +26,8 @@ Module Update
 
     Public EndCheckUPD As Integer = 0
 
-    Public FileGeneralFile As String = "Vit Registry Fix.exe"
-    Public FileGeneralFileName As String = "Vit Registry Fix"
+    Public FileGeneralFile As String = "Calvara Registry Fix.exe"
+    Public FileGeneralFileName As String = "Calvara Registry Fix"
     Public PresentContentLenght As Boolean = True
 
     Public Function GetLastVer() As String
@@ -226,7 +226,7 @@ Module Update
             If Len(Trim(FilesNew2(2))) > 1 AndAlso IsInsideAppPath(Trim(FilesNew2(0))) Then
                 If InitFileEX(AppPath() + Trim(FilesNew2(0))) = True Then
                     If Trim(GetMD5Checksum(AppPath() + Trim(FilesNew2(0)))) <> Trim(FilesNew2(2)) Then
-                        If InStr(LCase(Trim(FilesNew2(0))), LCase("Vit Registry Fix.exe")) And Not (NeedUpdate = 1) Then
+                        If InStr(LCase(Trim(FilesNew2(0))), LCase("Calvara Registry Fix.exe")) And Not (NeedUpdate = 1) Then
                         ElseIf InStr(LCase(Trim(FilesNew2(0))), LCase("Config.set")) Then
                         ElseIf InStr(LCase(Trim(FilesNew2(0))), LCase("Uninstall.exe")) And Not (NeedUpdate = 1) Then
                         Else
