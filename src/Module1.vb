@@ -130,8 +130,8 @@ Module Module1
         If InitFileEX(path) Then
             Dim LangName As String
             For Each fileName As String In My.Computer.FileSystem.GetFiles(path)
-                ' GetFiles returns full paths, so only the text after the last backslash is kept.
-                LnPointPlace = fileName.LastIndexOf("\")
+                ' GetFiles returns full paths, so only the text after the last directory separator is kept.
+                LnPointPlace = fileName.LastIndexOf(IO.Path.DirectorySeparatorChar)
                 LangName = Microsoft.VisualBasic.Right(fileName, Len(fileName) - LnPointPlace - 1)
                 ' The extension check ignores case. For example, "German.VLNG" adds "German".
                 If LCase(Mid(LangName, Len(LangName) - 4, 5)) = LCase(".vlng") Then

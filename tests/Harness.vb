@@ -49,6 +49,16 @@ Friend Module Harness
         Pump.Invoke(a)
     End Sub
 
+    ''' <summary>Runs an action on the forms' thread without waiting, for one that opens a dialog.</summary>
+    Sub OnUiLater(a As Action)
+        Pump.BeginInvoke(a)
+    End Sub
+
+    ''' <summary>Raises a control's Click as a user's click does.</summary>
+    Sub Click(c As Control)
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+    End Sub
+
     ''' <summary>Polls a condition on the forms' thread until it holds or the time is up.</summary>
     Function WaitFor(f As Func(Of Boolean), Optional seconds As Integer = 20) As Boolean
         Dim until = Date.Now.AddSeconds(seconds)
@@ -66,6 +76,8 @@ Friend Module Harness
 
     ''' <summary>Shows the program's main window, the default instance that its start creates.</summary>
     Function OpenUpdater() As Form13
+        ' A new start of the program finds no text loaded yet.
+        Array.Clear(LanguageBD, 0, LanguageBD.Length)
         Return OnUi(Function()
                         Dim f = WindowsApplication1.My.MyProject.Forms.Form13
                         f.Show()
