@@ -1,8 +1,11 @@
 Imports System.IO
 Imports System.Net
+Imports System.Security.Cryptography
+Imports System.Text
 Imports System.Threading
 Imports System.Windows.Forms
 Imports WindowsApplication1
+Imports Xunit
 
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -12,13 +15,18 @@ Imports WindowsApplication1
 ''' </summary>
 Friend Module Harness
     Private ReadOnly Pump As Control = StartPump()
+    Private ReadOnly NoServer As New WebProxy("http://127.0.0.1:" & FreePort())
+    Private ServerPort As Integer = 0
 
     Private Function StartPump() As Control
         ' xunit's own AppDomain has a base folder without the trailing separator that the
         ' program's process has and that AppPath()'s callers rely on: Mono's setup is set to match.
         Dim setup = GetType(AppDomain).GetProperty("SetupInformationNoCopy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(AppDomain.CurrentDomain)
         setup.ApplicationBase = IO.Path.GetFullPath(setup.ApplicationBase) & "/"
-        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & FreePort())
+        WebRequest.DefaultWebProxy = NoServer
+        ' The program checks once a start and leaves its responses to the collector; under Mono each
+        ' keeps its connection, so the many checks of one test run need more than two.
+        ServicePointManager.DefaultConnectionLimit = 100
         Dim ready As New ManualResetEvent(False)
         Dim c As Control = Nothing
         Dim t As New Thread(Sub()
@@ -85,7 +93,88 @@ Friend Module Harness
                     End Function)
     End Function
 
-    Sub CloseUpdater(f As Form13)
-        OnUi(Sub() f.Close())
+    ''' <summary>Waits until the window's check for updates has ended.</summary>
+    Sub WaitForCheck(f As Form13)
+        Assert.True(WaitFor(Function() Not f.Label5.Text.EndsWith(LanguageBD(382))), "the check did not end")
     End Sub
+
+    Sub CloseUpdater(f As Form13)
+        Try
+            WaitForCheck(f)
+        Finally
+            OnUi(Sub() f.Close())
+        End Try
+    End Sub
+
+    Sub ForgetSettings()
+        File.Delete(Folder() & "User Data/Setting.set")
+    End Sub
+
+    ''' <summary>
+    ''' Sends the program's requests to the update-server stand-in, started once for the test run,
+    ''' or with reachable False to a port where nothing listens. Returns the port.
+    ''' </summary>
+    Function UseServer(Optional reachable As Boolean = True) As Integer
+        If Not reachable Then
+            WebRequest.DefaultWebProxy = NoServer
+        ' The program checks once a start and leaves its responses to the collector; under Mono each
+        ' keeps its connection, so the many checks of one test run need more than two.
+        ServicePointManager.DefaultConnectionLimit = 100
+            Return NoServer.Address.Port
+        End If
+        If ServerPort = 0 Then
+            ServerPort = FreePort()
+            Dim server = Process.Start(New ProcessStartInfo(Folder() & "UpdateServer.exe", ServerPort & " site") With {.UseShellExecute = False, .WorkingDirectory = Folder()})
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() server.Kill()
+            Assert.True(WaitFor(Function()
+                                    Try
+                                        Using c As New Sockets.TcpClient("127.0.0.1", ServerPort)
+                                        End Using
+                                        Return True
+                                    Catch ex As Sockets.SocketException
+                                        Return False
+                                    End Try
+                                End Function))
+        End If
+        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & ServerPort)
+        Return ServerPort
+    End Function
+
+    ''' <summary>
+    ''' Lays out the update server's data for the stand-in: the last version, the news and the list
+    ''' of components (name|description|MD5), each in UTF-16LE, under a language's suffix such as
+    ''' "_ua"; each component's bytes as &lt;name&gt;.update on the download host.
+    ''' </summary>
+    Sub Publish(version As String, news As String, components As (Name As String, Content As String)(), Optional suffix As String = "")
+        Dim upd = Folder() & "site/updates.example/download/UPD/"
+        Dim download = Folder() & "site/www.softupdates.example/download/UPD/"
+        Directory.CreateDirectory(upd)
+        Dim lines As New List(Of String)
+        For Each c In components
+            Dim bytes = Encoding.UTF8.GetBytes(c.Content)
+            Dim md5 = BitConverter.ToString(New MD5CryptoServiceProvider().ComputeHash(bytes)).Replace("-", "")
+            lines.Add(c.Name & "|About " & c.Name & "|" & md5)
+            Dim target = download & c.Name.Replace("\", "/") & ".update"
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
+            File.WriteAllBytes(target, bytes)
+        Next
+        File.WriteAllText(upd & "LastVer.txt", version, Encoding.Unicode)
+        File.WriteAllText(upd & "LastVerNews" & suffix & ".txt", news, Encoding.Unicode)
+        File.WriteAllText(upd & "LastVerFile" & suffix & ".txt", String.Join(vbCrLf, lines), Encoding.Unicode)
+    End Sub
+
+    ''' <summary>Writes a file in the program folder, or removes it when content is Nothing.</summary>
+    Sub LocalFile(name As String, content As String)
+        Dim file = Folder() & name.Replace("\", "/")
+        If content Is Nothing Then
+            IO.File.Delete(file)
+        Else
+            Directory.CreateDirectory(Path.GetDirectoryName(file))
+            IO.File.WriteAllText(file, content)
+        End If
+    End Sub
+
+    Function Listed(f As Form13) As String()
+        Return OnUi(Function() f.ListView1.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToArray())
+    End Function
 End Module

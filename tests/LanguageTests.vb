@@ -25,14 +25,17 @@ Public Class LanguageTests
     Private Function OpenDialog(form As Form13, Optional choose As Integer = -1) As String()
         OnUiLater(Sub() Click(form.LinkLabel6))
         Assert.True(WaitFor(Function() Application.OpenForms.OfType(Of Form2).Any(Function(d) d.Visible)))
-        Return OnUi(Function()
-                        Dim dialog = Application.OpenForms.OfType(Of Form2).First()
-                        Dim shown = dialog.ComboBox6.Items.Cast(Of Object).Select(Function(i) i.ToString).
-                            Concat({dialog.ComboBox6.Text}).ToArray()
-                        If choose >= 0 Then dialog.ComboBox6.SelectedIndex = choose
-                        dialog.Close()
-                        Return shown
-                    End Function)
+        Dim dialog = OnUi(Function() Application.OpenForms.OfType(Of Form2).First())
+        Dim shown = OnUi(Function()
+                             Dim items = dialog.ComboBox6.Items.Cast(Of Object).Select(Function(i) i.ToString).
+                                 Concat({dialog.ComboBox6.Text}).ToArray()
+                             If choose >= 0 Then dialog.ComboBox6.SelectedIndex = choose
+                             dialog.Close()
+                             Return items
+                         End Function)
+        ' LinkLabel6's handler ends by disposing the dialog.
+        Assert.True(WaitFor(Function() dialog.IsDisposed))
+        Return shown
     End Function
 
     <Fact>
@@ -85,7 +88,7 @@ Public Class LanguageTests
     Sub ASavedLanguageFileIsAppliedAndAMissingKeyKeepsTheEnglishText()
         WriteLanguageFile("german.vlng", "[UPDATE]" & vbCrLf & "362=Aktuelle Version:" & vbCrLf & "364=Was ist neu?" & vbCrLf &
             "366=Dateien" & vbCrLf & "367=Dateiname" & vbCrLf & "368=Beschreibung" & vbCrLf & "372=Portable Version (ZIP)" & vbCrLf &
-            "379=Ordner wählen" & vbCrLf)
+            "379=Ordner wählen" & vbCrLf & "382=Prüfung..." & vbCrLf)
         writeINI(Settings, "Update", "Language", "german")
         Dim form = OpenUpdater()
         Try

@@ -4,6 +4,7 @@ Imports Xunit
 Public Class WindowTests
     <Fact>
     Sub OpeningShowsTheMainProgramsVersionAndTidiesTheFolder()
+        ForgetSettings()
         File.WriteAllText(Folder() & "Calvara Registry Fix.exe.old", "")
         Directory.CreateDirectory(Folder() & "Language/Calvara Registry Fix")
         Dim form = OpenUpdater()
