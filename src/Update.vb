@@ -48,6 +48,7 @@ Module Update
                 bytesRead += readCount
                 dataToRead -= readCount
             End While
+            myResponse.Close()
             Return ByteArrayToString(buffer)
 
         Catch ex As Exception
@@ -79,6 +80,7 @@ Module Update
                 bytesRead += readCount
                 dataToRead -= readCount
             End While
+            myResponse.Close()
             Return ByteArrayToString(buffer)
         Catch ex As Exception
             Return "err"
@@ -109,6 +111,7 @@ Module Update
                 bytesRead += readCount
                 dataToRead -= readCount
             End While
+            myResponse.Close()
             Return ByteArrayToString(buffer)
         Catch ex As Exception
             Return "err"

@@ -24,9 +24,6 @@ Friend Module Harness
         Dim setup = GetType(AppDomain).GetProperty("SetupInformationNoCopy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(AppDomain.CurrentDomain)
         setup.ApplicationBase = IO.Path.GetFullPath(setup.ApplicationBase) & "/"
         WebRequest.DefaultWebProxy = NoServer
-        ' The program checks once a start and leaves its responses to the collector; under Mono each
-        ' keeps its connection, so the many checks of one test run need more than two.
-        ServicePointManager.DefaultConnectionLimit = 100
         Dim ready As New ManualResetEvent(False)
         Dim c As Control = Nothing
         Dim t As New Thread(Sub()
@@ -64,17 +61,31 @@ Friend Module Harness
 
     ''' <summary>Raises a control's Click as a user's click does.</summary>
     Sub Click(c As Control)
-        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+        Raise(c, "OnClick", EventArgs.Empty)
     End Sub
 
-    ''' <summary>Polls a condition on the forms' thread until it holds or the time is up.</summary>
-    Function WaitFor(f As Func(Of Boolean), Optional seconds As Integer = 20) As Boolean
+    ''' <summary>Raises a link label's LinkClicked as a user's click on its link does.</summary>
+    Sub ClickLink(l As LinkLabel)
+        Raise(l, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(l.Links(0)))
+    End Sub
+
+    Private Sub Raise(c As Control, method As String, e As EventArgs)
+        c.GetType().GetMethod(method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {e})
+    End Sub
+
+    ''' <summary>Polls a condition until it holds or the time is up.</summary>
+    Function Eventually(f As Func(Of Boolean), Optional seconds As Integer = 20) As Boolean
         Dim until = Date.Now.AddSeconds(seconds)
         Do
-            If OnUi(f) Then Return True
+            If f() Then Return True
             Thread.Sleep(100)
         Loop While Date.Now < until
         Return False
+    End Function
+
+    ''' <summary>Polls a condition on the forms' thread until it holds or the time is up.</summary>
+    Function WaitFor(f As Func(Of Boolean), Optional seconds As Integer = 20) As Boolean
+        Return Eventually(Function() OnUi(f), seconds)
     End Function
 
     ''' <summary>The program folder, where the program and its stand-ins lie.</summary>
@@ -117,9 +128,6 @@ Friend Module Harness
     Function UseServer(Optional reachable As Boolean = True) As Integer
         If Not reachable Then
             WebRequest.DefaultWebProxy = NoServer
-        ' The program checks once a start and leaves its responses to the collector; under Mono each
-        ' keeps its connection, so the many checks of one test run need more than two.
-        ServicePointManager.DefaultConnectionLimit = 100
             Return NoServer.Address.Port
         End If
         If ServerPort = 0 Then
@@ -173,6 +181,20 @@ Friend Module Harness
             IO.File.WriteAllText(file, content)
         End If
     End Sub
+
+    ''' <summary>Starts Update.exe as a process of its own, its requests sent to the given port.</summary>
+    Function StartUpdater(arguments As String, port As Integer) As Process
+        Dim info As New ProcessStartInfo(Folder() & "Update.exe", arguments) With {.UseShellExecute = False}
+        info.EnvironmentVariables("http_proxy") = "http://127.0.0.1:" & port & "/"
+        Return Process.Start(info)
+    End Function
+
+    ''' <summary>Runs xdotool, a user's hand on this X display, and returns what it prints.</summary>
+    Function XDoTool(arguments As String) As String
+        Dim tool = Process.Start(New ProcessStartInfo("xdotool", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        XDoTool = tool.StandardOutput.ReadToEnd().Trim()
+        tool.WaitForExit()
+    End Function
 
     Function Listed(f As Form13) As String()
         Return OnUi(Function() f.ListView1.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToArray())

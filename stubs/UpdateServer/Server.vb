@@ -17,7 +17,8 @@ Module Server
         listener.Start()
         Do
             Dim client = listener.AcceptTcpClient()
-            ThreadPool.QueueUserWorkItem(Sub() Serve(client, root))
+            Dim worker As New Thread(Sub() Serve(client, root)) With {.IsBackground = True}
+            worker.Start()
         Loop
     End Sub
 
@@ -40,8 +41,12 @@ Module Server
             Dim body = If(found, IO.File.ReadAllBytes(file), Encoding.ASCII.GetBytes("Not found"))
             Dim head = Encoding.ASCII.GetBytes("HTTP/1.1 " & If(found, "200 OK", "404 Not Found") & vbCrLf &
                                                "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
-            stream.Write(head, 0, head.Length)
-            If request(0) <> "HEAD" Then stream.Write(body, 0, body.Length)
+            Try
+                stream.Write(head, 0, head.Length)
+                If request(0) <> "HEAD" Then stream.Write(body, 0, body.Length)
+            Catch ex As IOException
+                ' The client went away before the whole answer was sent.
+            End Try
         End Using
     End Sub
 End Module

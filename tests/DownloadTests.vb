@@ -1,0 +1,110 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports WindowsApplication1
+Imports Xunit
+
+Public Class DownloadTests
+    Private Const Complete = "Update Complete!", Failed = "Error. Please try again later."
+
+    Sub New()
+        ForgetSettings()
+        LocalFile("Lib\old.dll", "old")
+        LocalFile("Lib\new.dll", Nothing)
+        UseServer()
+    End Sub
+
+    ''' <summary>Opens the window and waits for its check, then clicks one of its links.</summary>
+    Private Function CheckThenClick(link As Func(Of Form13, LinkLabel)) As Form13
+        Dim form = OpenUpdater()
+        WaitForCheck(form)
+        OnUiLater(Sub() ClickLink(link(form)))
+        Return form
+    End Function
+
+    Private Function Says(form As Form13, text As String) As Boolean
+        Return WaitFor(Function() form.Label1.Text = text)
+    End Function
+
+    <Fact>
+    Sub UpdateNowFetchesEveryListedFile()
+        Publish("3.6.0", "News", {("Lib\old.dll", "changed"), ("Lib\new.dll", "new"), ("Config.set", "c")})
+        Dim form = CheckThenClick(Function(f) f.LinkLabel1)
+        Try
+            Assert.True(Says(form, Complete))
+            Assert.Equal({"changed", "new"}, {File.ReadAllText(Folder() & "Lib/old.dll"), File.ReadAllText(Folder() & "Lib/new.dll")})
+            Assert.False(File.Exists(Folder() & "Lib/old.dll.old"))
+            Assert.True(OnUi(Function() form.LinkLabel5.Visible), "Apply Now")
+        Finally
+            CloseUpdater(form)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub AComponentTheServerLacksKeepsTheOldFile()
+        Publish("3.5.0", "", {("Lib\old.dll", "changed"), ("Config.set", "c"), ("Uninstall.exe", "u")})
+        File.Delete(Folder() & "site/www.softupdates.example/download/UPD/Lib/old.dll.update")
+        Dim form = CheckThenClick(Function(f) f.LinkLabel1)
+        Try
+            Assert.True(Says(form, Failed))
+            Assert.Equal("old", File.ReadAllText(Folder() & "Lib/old.dll"))
+        Finally
+            CloseUpdater(form)
+        End Try
+    End Sub
+
+    ''' <summary>Answers the Save dialog as a user does: types the file name and presses Save.</summary>
+    Private Sub SaveAs(proposed As String, target As String)
+        Assert.True(WaitFor(Function() Application.OpenForms.Cast(Of Form).Any(Function(f) f.Visible AndAlso TypeOf f IsNot Form13)))
+        OnUi(Sub()
+                 Dim dialog = EnumerateAllControlsOnAForm(Application.OpenForms.Cast(Of Form).First(Function(f) f.Visible AndAlso TypeOf f IsNot Form13)).Cast(Of Control)
+                 dialog.First(Function(c) TypeOf c Is ComboBox AndAlso c.Text = proposed).Text = target
+                 CType(dialog.First(Function(c) TypeOf c Is Button AndAlso c.Text = "Save"), Button).PerformClick()
+             End Sub)
+    End Sub
+
+    <Fact>
+    Sub TheInstallerAndThePortableZipAreSavedWhereTheUserChose()
+        Dim site = Folder() & "site/www.softupdates.example/Download/"
+        Directory.CreateDirectory(site)
+        If Directory.Exists(Folder() & "Saved") Then Directory.Delete(Folder() & "Saved", True)
+        Directory.CreateDirectory(Folder() & "Saved")
+        File.WriteAllText(site & "Calvara Registry Fix.zip", "zip")
+        File.Delete(site & "Calvara Registry Fix Setup.exe")
+        For Each download In {(Link:=Function(f As Form13) f.LinkLabel4, Name:="Calvara Registry Fix.zip", Result:="Download is complete!"),
+                              (Link:=Function(f As Form13) f.LinkLabel2, Name:="Calvara Registry Fix Setup.exe", Result:=Failed)}
+            Dim target = Folder() & "Saved/" & download.Name
+            Dim form = CheckThenClick(download.Link)
+            Try
+                SaveAs(download.Name, target)
+                Assert.True(Says(form, download.Result), download.Name)
+            Finally
+                CloseUpdater(form)
+            End Try
+        Next
+        Assert.Equal("zip", File.ReadAllText(Folder() & "Saved/Calvara Registry Fix.zip"))
+        Assert.False(File.Exists(Folder() & "Saved/Calvara Registry Fix Setup.exe"))
+
+        File.WriteAllText(site & "Calvara Registry Fix Setup.exe", "setup")
+        Dim installer = CheckThenClick(Function(f) f.LinkLabel2)
+        Try
+            SaveAs("Calvara Registry Fix Setup.exe", Folder() & "Saved/Setup.exe")
+            Assert.True(Says(installer, "Download is complete!"))
+            Assert.Equal("setup", File.ReadAllText(Folder() & "Saved/Setup.exe"))
+        Finally
+            CloseUpdater(installer)
+        End Try
+    End Sub
+
+    <Fact>
+    Sub ClosingDuringADownloadPutsTheOldFileBack()
+        Publish("3.5.0", "", {("Lib\old.dll", New String("x"c, 40000000)), ("Config.set", "c"), ("Uninstall.exe", "u")})
+        Dim form = CheckThenClick(Function(f) f.LinkLabel1)
+        Try
+            Assert.True(WaitFor(Function() form.Label1.Text.StartsWith("Downloaded") AndAlso File.Exists(Folder() & "Lib/old.dll.old")))
+        Finally
+            CloseUpdater(form)
+        End Try
+        Assert.Equal("old", File.ReadAllText(Folder() & "Lib/old.dll"))
+        Assert.False(File.Exists(Folder() & "Lib/old.dll.old"))
+    End Sub
+End Class
