@@ -118,7 +118,7 @@ Friend Module Harness
     End Sub
 
     Sub ForgetSettings()
-        File.Delete(Folder() & "User Data/Setting.set")
+        LocalFile(ConfPatch, Nothing)
     End Sub
 
     ''' <summary>
@@ -175,7 +175,7 @@ Friend Module Harness
     Sub LocalFile(name As String, content As String)
         Dim file = Folder() & name.Replace("\", "/")
         If content Is Nothing Then
-            IO.File.Delete(file)
+            If IO.File.Exists(file) Then IO.File.Delete(file)
         Else
             Directory.CreateDirectory(Path.GetDirectoryName(file))
             IO.File.WriteAllText(file, content)

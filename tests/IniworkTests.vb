@@ -6,8 +6,8 @@ Imports Xunit
 Public Class IniworkTests
     <Fact>
     Sub ProfileRules()
-        Dim file = Folder() & "User Data\rules.set"
-        IO.File.Delete(file.Replace("\", "/"))
+        Dim file = Folder() & "rules.set"
+        LocalFile("rules.set", Nothing)
         Assert.Equal("none", sGetINI(file, "Update", "Language", "none"))
         writeINI(file, "Update", "Language", "two" & vbCrLf & "lines")
         writeINI(file, "Update", "Check", "1")
@@ -18,7 +18,7 @@ Public Class IniworkTests
         Assert.Equal("Українська", sGetINI(file, "Update", "Language", "none"))
         Assert.Equal("1", sGetINI(file, "Update", "Check", "none"))
         Assert.Equal("English", sGetINI(file, "Schedule", "Language", "none"))
-        Dim bytes = IO.File.ReadAllBytes(file.Replace("\", "/"))
+        Dim bytes = IO.File.ReadAllBytes(file)
         Assert.Equal({&HFF, &HFE}, bytes.Take(2).Select(Function(b) CInt(b)))
         Assert.Equal("[Update]|language=Українська|Check=1|[Schedule]|Language=English|",
                      Encoding.Unicode.GetString(bytes, 2, bytes.Length - 2).Replace(vbCrLf, "|"))

@@ -11,7 +11,8 @@ Public Class LanguageTests
 
     Sub New()
         Settings = Folder() & "User Data\Setting.set"
-        File.Delete(Settings.Replace("\", "/"))
+        ForgetSettings()
+        Directory.CreateDirectory(Folder() & "Language")
         For Each f In Directory.GetFiles(Folder() & "Language")
             File.Delete(f)
         Next
