@@ -7,6 +7,11 @@ Public Class ApplyNowTests
         ForgetSettings()
         LocalFile("Lib\old.dll", "old")
         LocalFile("started.log", Nothing)
+        ' Where the window shows the text of "Update Now" and "Apply Now", right of their images: the
+        ' same form laid out in this process, with the same fonts.
+        Dim form = OpenUpdater()
+        Dim links = OnUi(Function() {form.LinkLabel1, form.LinkLabel5}.Select(Function(l) (l.Right - l.Width \ 4) & " " & (l.Top + l.Height \ 2)).ToArray())
+        CloseUpdater(form)
         Publish("3.6.0", "News", {("Lib\old.dll", "changed"), ("Config.set", "c"), ("Uninstall.exe", "u")})
         Using updater = StartUpdater("", UseServer())
             Try
@@ -16,14 +21,14 @@ Public Class ApplyNowTests
                                            Return window <> ""
                                        End Function))
                 LocalFile("Calvara Registry Fix.exe.old", "left over")
-                ' A user's clicks where the window shows "Update Now" once the check has ended, then
-                ' "Apply Now" once the download is complete.
+                ' A user's clicks on "Update Now" once the check has ended, then on "Apply Now" once the
+                ' download is complete.
                 Assert.True(Eventually(Function()
-                                           XDoTool("mousemove --window " & window & " 341 369 click 1")
+                                           XDoTool("mousemove --window " & window & " " & links(0) & " click 1")
                                            Return File.ReadAllText(Folder() & "Lib/old.dll") = "changed"
                                        End Function), "Update Now")
                 Assert.True(Eventually(Function()
-                                           XDoTool("mousemove --window " & window & " 346 151 click 1")
+                                           XDoTool("mousemove --window " & window & " " & links(1) & " click 1")
                                            Return updater.HasExited
                                        End Function), "Apply Now")
             Finally
