@@ -14,8 +14,8 @@ Imports Xunit
 ''' and sends every web request of the test process to a proxy on this machine's loopback.
 ''' </summary>
 Friend Module Harness
-    Private ReadOnly Pump As Control = StartPump()
     Private ReadOnly NoServer As New WebProxy("http://127.0.0.1:" & FreePort())
+    Private ReadOnly Pump As Control = StartPump()
     Private ServerPort As Integer = 0
 
     Private Function StartPump() As Control
