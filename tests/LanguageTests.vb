@@ -12,7 +12,9 @@ Public Class LanguageTests
     Sub New()
         Settings = Folder() & "User Data\Setting.set"
         ForgetSettings()
+        ' The folders that the program makes at its start, before any setting is written.
         Directory.CreateDirectory(Folder() & "Language")
+        Directory.CreateDirectory(Folder() & "User Data")
         For Each f In Directory.GetFiles(Folder() & "Language")
             File.Delete(f)
         Next
