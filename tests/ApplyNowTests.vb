@@ -17,7 +17,7 @@ Public Class ApplyNowTests
             Try
                 Dim window = ""
                 Assert.True(Eventually(Function()
-                                           window = XDoTool("search --onlyvisible --name ""Update Software""").Split(ChrW(10)).First()
+                                           window = UpdaterWindow()
                                            Return window <> ""
                                        End Function))
                 LocalFile("Calvara Registry Fix.exe.old", "left over")

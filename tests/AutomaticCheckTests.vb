@@ -18,7 +18,7 @@ Public Class AutomaticCheckTests
         Publish("3.5.0", "", {("Lib\old.dll", "changed"), ("Config.set", "c"), ("Uninstall.exe", "u")})
         Using updater = StartUpdater(Automatic, UseServer())
             Try
-                Assert.True(Eventually(Function() XDoTool("search --onlyvisible --name ""Update Software""") <> "" OrElse updater.HasExited), "no window")
+                Assert.True(Eventually(Function() UpdaterWindow() <> "" OrElse updater.HasExited), "no window")
                 Assert.False(updater.HasExited)
             Finally
                 If Not updater.HasExited Then updater.Kill()

@@ -1,11 +1,8 @@
 Imports System.IO
-Imports System.Text
 Imports WindowsApplication1
 Imports Xunit
 
 Public Class CheckTests
-    Private ReadOnly MainProgram As String = File.ReadAllText(Folder() & "Calvara Registry Fix.exe")
-
     Sub New()
         ForgetSettings()
         LocalFile("Uninstall.exe", Nothing)

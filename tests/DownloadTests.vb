@@ -68,31 +68,23 @@ Public Class DownloadTests
         Directory.CreateDirectory(site)
         If Directory.Exists(Folder() & "Saved") Then Directory.Delete(Folder() & "Saved", True)
         Directory.CreateDirectory(Folder() & "Saved")
-        File.WriteAllText(site & "Calvara Registry Fix.zip", "zip")
-        File.Delete(site & "Calvara Registry Fix Setup.exe")
-        For Each download In {(Link:=Function(f As Form13) f.LinkLabel4, Name:="Calvara Registry Fix.zip", Result:="Download is complete!"),
-                              (Link:=Function(f As Form13) f.LinkLabel2, Name:="Calvara Registry Fix Setup.exe", Result:=Failed)}
+        Dim zip As Func(Of Form13, LinkLabel) = Function(f) f.LinkLabel4
+        Dim installer As Func(Of Form13, LinkLabel) = Function(f) f.LinkLabel2
+        ' Served Nothing: the server lacks the file, so the download fails and leaves none.
+        For Each download In {(Link:=zip, Name:="Calvara Registry Fix.zip", Served:="zip"),
+                              (Link:=installer, Name:="Calvara Registry Fix Setup.exe", Served:=CStr(Nothing)),
+                              (Link:=installer, Name:="Calvara Registry Fix Setup.exe", Served:="setup")}
             Dim target = Folder() & "Saved/" & download.Name
+            If download.Served Is Nothing Then File.Delete(site & download.Name) Else File.WriteAllText(site & download.Name, download.Served)
             Dim form = CheckThenClick(download.Link)
             Try
                 SaveAs(download.Name, target)
-                Assert.True(Says(form, download.Result), download.Name)
+                Assert.True(Says(form, If(download.Served Is Nothing, Failed, "Download is complete!")), download.Name)
             Finally
                 CloseUpdater(form)
             End Try
+            If download.Served Is Nothing Then Assert.False(File.Exists(target)) Else Assert.Equal(download.Served, File.ReadAllText(target))
         Next
-        Assert.Equal("zip", File.ReadAllText(Folder() & "Saved/Calvara Registry Fix.zip"))
-        Assert.False(File.Exists(Folder() & "Saved/Calvara Registry Fix Setup.exe"))
-
-        File.WriteAllText(site & "Calvara Registry Fix Setup.exe", "setup")
-        Dim installer = CheckThenClick(Function(f) f.LinkLabel2)
-        Try
-            SaveAs("Calvara Registry Fix Setup.exe", Folder() & "Saved/Setup.exe")
-            Assert.True(Says(installer, "Download is complete!"))
-            Assert.Equal("setup", File.ReadAllText(Folder() & "Saved/Setup.exe"))
-        Finally
-            CloseUpdater(installer)
-        End Try
     End Sub
 
     <Fact>

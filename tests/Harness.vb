@@ -134,15 +134,15 @@ Friend Module Harness
             ServerPort = FreePort()
             Dim server = Process.Start(New ProcessStartInfo(Folder() & "UpdateServer.exe", ServerPort & " site") With {.UseShellExecute = False, .WorkingDirectory = Folder()})
             AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() server.Kill()
-            Assert.True(WaitFor(Function()
-                                    Try
-                                        Using c As New Sockets.TcpClient("127.0.0.1", ServerPort)
-                                        End Using
-                                        Return True
-                                    Catch ex As Sockets.SocketException
-                                        Return False
-                                    End Try
-                                End Function))
+            Assert.True(Eventually(Function()
+                                       Try
+                                           Using c As New Sockets.TcpClient("127.0.0.1", ServerPort)
+                                           End Using
+                                           Return True
+                                       Catch ex As Sockets.SocketException
+                                           Return False
+                                       End Try
+                                   End Function))
         End If
         WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & ServerPort)
         Return ServerPort
@@ -194,6 +194,11 @@ Friend Module Harness
         Dim tool = Process.Start(New ProcessStartInfo("xdotool", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         XDoTool = tool.StandardOutput.ReadToEnd().Trim()
         tool.WaitForExit()
+    End Function
+
+    ''' <summary>The X window of a visible updater started as a process of its own, or "".</summary>
+    Function UpdaterWindow() As String
+        Return XDoTool("search --onlyvisible --name ""Update Software""").Split(ChrW(10)).First()
     End Function
 
     Function Listed(f As Form13) As String()
