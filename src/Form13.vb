@@ -73,7 +73,7 @@ Public Class Form13
         LangPath = AppPath() & "Language"
         LinkLabel6.Parent = PictureBox2
 
-        My.Computer.FileSystem.DeleteFile(AppPath() & "update.exe.old")
+        My.Computer.FileSystem.DeleteFile(AppPath() & "Update.exe.old")
 
         My.Computer.FileSystem.DeleteFile(AppPath() & "Calvara Registry Fix.exe.old")
         My.Computer.FileSystem.DeleteFile(AppPath() & "Calvara Registry Backup.exe.old")
@@ -394,8 +394,9 @@ Public Class Form13
                     curDownFile = "ok"
                     If ErrDownload = 0 Then
 
-                        My.Computer.FileSystem.RenameFile(AppPath() & Diagnostics.Process.GetCurrentProcess().ProcessName & ".exe", Diagnostics.Process.GetCurrentProcess().ProcessName & ".exe.old")
-                        My.Computer.FileSystem.RenameFile(AppPath() & Diagnostics.Process.GetCurrentProcess().ProcessName & ".exe.Update", Diagnostics.Process.GetCurrentProcess().ProcessName & ".exe")
+                        Dim ProcessName As String = Diagnostics.Process.GetCurrentProcess().ProcessName
+                        My.Computer.FileSystem.RenameFile(AppPath() & ProcessName & ".exe", ProcessName & ".exe.old")
+                        My.Computer.FileSystem.RenameFile(AppPath() & ProcessName & ".exe.Update", ProcessName & ".exe")
 
                     End If
                 Else
@@ -490,7 +491,7 @@ Public Class Form13
                 If Not PresentContentLenght Then
                     perc = 0
                 Else
-                    perc = ((nRead * 100) / (AllFileSizeWeb))
+                    perc = ((nRead * 100L) / (AllFileSizeWeb))
                 End If
                 Me.Invoke(changeTextSafe, New Object() {AllFileSizeWeb, nRead, perc, averageSpeed})
 

@@ -4,6 +4,19 @@ Imports Xunit
 Public Class ApplyNowTests
     <Fact>
     Sub ApplyNowStartsTheMainProgramAndEndsTheUpdater()
+        Dim built = File.ReadAllBytes(Folder() & "Update.exe")
+        Try
+            UpdateNowReplacesTheUpdaterThenApplyNow()
+        Finally
+            File.WriteAllBytes(Folder() & "Update.exe", built)
+        End Try
+        Assert.Equal(built, File.ReadAllBytes(Folder() & "Update.exe.old"))
+        ' The next start of the updater removes its old copy.
+        CloseUpdater(OpenUpdater())
+        Assert.False(File.Exists(Folder() & "Update.exe.old"))
+    End Sub
+
+    Private Sub UpdateNowReplacesTheUpdaterThenApplyNow()
         ForgetSettings()
         LocalFile("Lib\old.dll", "old")
         LocalFile("started.log", Nothing)
@@ -12,7 +25,7 @@ Public Class ApplyNowTests
         Dim form = OpenUpdater()
         Dim links = OnUi(Function() {form.LinkLabel1, form.LinkLabel5}.Select(Function(l) (l.Right - l.Width \ 4) & " " & (l.Top + l.Height \ 2)).ToArray())
         CloseUpdater(form)
-        Publish("3.6.0", "News", {("Lib\old.dll", "changed"), ("Config.set", "c"), ("Uninstall.exe", "u")})
+        Publish("3.6.0", "News", {("Update.exe", "new updater"), ("Lib\old.dll", "changed"), ("Config.set", "c"), ("Uninstall.exe", "u")})
         Using updater = StartUpdater("", UseServer())
             Try
                 Dim window = ""
@@ -37,5 +50,6 @@ Public Class ApplyNowTests
         End Using
         Assert.Contains("Calvara Registry Fix.exe", File.ReadAllText(Folder() & "started.log"))
         Assert.False(File.Exists(Folder() & "Calvara Registry Fix.exe.old"))
+        Assert.Equal("new updater", File.ReadAllText(Folder() & "Update.exe"))
     End Sub
 End Class

@@ -27,11 +27,14 @@ Public Class DownloadTests
 
     <Fact>
     Sub UpdateNowFetchesEveryListedFile()
-        Publish("3.6.0", "News", {("Lib\old.dll", "changed"), ("Lib\new.dll", "new"), ("Config.set", "c")})
+        ' More than 21.5 MB in one run, past where the progress in percent once overflowed.
+        Dim large = New String("n"c, 22000000)
+        Publish("3.6.0", "News", {("Lib\old.dll", "changed"), ("Lib\new.dll", large), ("Config.set", "c")})
         Dim form = CheckThenClick(Function(f) f.LinkLabel1)
         Try
             Assert.True(Says(form, Complete))
-            Assert.Equal({"changed", "new"}, {File.ReadAllText(Folder() & "Lib/old.dll"), File.ReadAllText(Folder() & "Lib/new.dll")})
+            Assert.Equal("changed", File.ReadAllText(Folder() & "Lib/old.dll"))
+            Assert.True(File.ReadAllText(Folder() & "Lib/new.dll") = large, "the large file arrives whole")
             Assert.False(File.Exists(Folder() & "Lib/old.dll.old"))
             Assert.True(OnUi(Function() form.LinkLabel5.Visible), "Apply Now")
         Finally
