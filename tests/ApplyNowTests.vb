@@ -37,7 +37,8 @@ Public Class ApplyNowTests
                     If Not updater.HasExited Then updater.Kill()
                 End Try
             End Using
-            Assert.Contains("Calvara Registry Fix.exe", File.ReadAllText(Folder() & "started.log"))
+            ' The main program, started as the updater ends, writes its log a moment later.
+            Assert.True(Eventually(Function() File.Exists(Folder() & "started.log") AndAlso File.ReadAllText(Folder() & "started.log").Contains("Calvara Registry Fix.exe")), "main program started")
             Assert.False(File.Exists(Folder() & "Calvara Registry Fix.exe.old"))
             Assert.Equal("new updater", File.ReadAllText(Folder() & "Update.exe"))
         Finally
