@@ -45,12 +45,10 @@ Public Class Form13
                 End If
             End If
         End If
-        T77 = Nothing
         If Not T77 Is Nothing Then
             T77.Abort()
             T77 = Nothing
         End If
-        T771 = Nothing
         If Not T771 Is Nothing Then
             T771.Abort()
             T771 = Nothing
@@ -326,6 +324,7 @@ Public Class Form13
         On Error Resume Next
         AllFileSizeWeb = 0
         nRead = 0
+        ErrDownload = 0
         curDownFile = "ok"
         PresentContentLenght = True
         Dim i As Integer
@@ -427,6 +426,11 @@ Public Class Form13
                     Else
                         Me.theResponse.GetResponseStream.Close()
                         Me.writeStream.Close()
+                        If InitFileEX(Replace(AppPath() & "\" & FileListToDownload(i), "\\", "\") & ".old") = True Then
+
+                            My.Computer.FileSystem.DeleteFile(Replace(AppPath() & "\" & FileListToDownload(i), "\\", "\"))
+
+                        End If
                         My.Computer.FileSystem.RenameFile(Replace(AppPath() & "\" & FileListToDownload(i), "\\", "\") & ".old", GetFileNameOnly(Replace(AppPath() & "\" & FileListToDownload(i), "\\", "\"), True))
 
                     End If
@@ -462,6 +466,7 @@ Public Class Form13
         Try
             PageLoad = HttpWebRequest.Create(LinkToFile)
             theResponse = PageLoad.GetResponse
+            writeStream = New FileStream(PathForSave, FileMode.Create)
         Catch ex As Exception
             ErrDownload = 1
             Dim DlCmplt As New DownloadCompleteCtr(AddressOf DownloadComplete)
@@ -470,7 +475,6 @@ Public Class Form13
         End Try
 
         Dim changeTextSafe As New ChangeTextControl(AddressOf ChangeTexts)
-        writeStream = New FileStream(PathForSave, FileMode.Create)
 
         Dim timer As New Stopwatch()
         Dim averageSpeed As Double = -1
@@ -496,6 +500,7 @@ Public Class Form13
                 Me.Invoke(changeTextSafe, New Object() {AllFileSizeWeb, nRead, perc, averageSpeed})
 
                 If intSize = 0 Then
+                    If writeStream.Length < theResponse.ContentLength Then Throw New IOException()
                     Exit While
                 End If
 
@@ -553,7 +558,7 @@ Public Class Form13
                 ProgressBar1.Style = ProgressBarStyle.Marquee
             End If
         Else
-            Label1.Text = LanguageBD(376) & " " & Math.Round(position / 1024.0, 2) & " Kb " & LanguageBD(377) & " " & Math.Round(length / 1024.0, 2) & " Kb (" & ProgressBar1.Value & "%)"
+            Label1.Text = LanguageBD(376) & " " & Math.Round(position / 1024.0, 2) & " Kb " & LanguageBD(377) & " " & Math.Round(length / 1024.0, 2) & " Kb (" & percent & "%)"
             If ProgressBar1.Style = ProgressBarStyle.Marquee Then
                 ProgressBar1.MarqueeAnimationSpeed = 100
                 ProgressBar1.Style = ProgressBarStyle.Blocks
@@ -643,7 +648,7 @@ Public Class Form13
         CurAVer = CurVerOriginal.Replace(".", "")
         LastVer = LastVerOriginal.Replace(".", "")
         If Len(Trim(LastVer)) > 1 Then
-            If CInt(LastVer) > CInt(CurAVer) Then
+            If New Version(LastVerOriginal) > New Version(CurVerOriginal) Then
                 NeedUPD = 1
                 TmpListNewFile = GetNewFile()
                 'WATCH FOR NEWS
@@ -721,7 +726,7 @@ Public Class Form13
         If UBound(xt) > 1 Then
             For i = 0 To UBound(xt)
                 Dim Apps() As String = Split(xt(i), "|")
-                If Len(Trim(Apps(2))) > 1 Then
+                If UBound(Apps) > 1 AndAlso Len(Trim(Apps(2))) > 1 Then
                     If InitFileEX(AppPath() & Trim(Apps(0))) = True Then
                         Dim MD5gen As String = ""
                         MD5gen = Trim(GetMD5Checksum(AppPath() & Trim(Apps(0))))

@@ -21,7 +21,7 @@ Public Class Form2
         ' InitFileEX is also true when a directory of that name exists.
         If InitFileEX(LangPath & "\" & rText & ".vlng") Then
             CurLang = rText & ".vlng"
-        ElseIf rText = "Ukrainian" Then
+        ElseIf LCase(rText) = LCase("Ukrainian") Then
             CurLang = "Ukrainian"
             ComboBox6.SelectedIndex = 1
         Else
@@ -50,11 +50,11 @@ Public Class Form2
 
         If ProgLoadComplete = 7 Then
             ' CurLang gets the file name with ".vlng" only when that file or folder exists under
-            ' LangPath. Otherwise it falls back to the English default.
+            ' LangPath. Otherwise it stays the built-in Ukrainian or falls back to the English default.
             CurLang = ComboBox6.Items(ComboBox6.SelectedIndex).ToString
             If InitFileEX(LangPath + "\" + CurLang & ".vlng") Then
                 CurLang = CurLang & ".vlng"
-            Else
+            ElseIf CurLang <> "Ukrainian" Then
                 CurLang = "English [Default]"
             End If
             ProgLoadComplete = 0

@@ -190,7 +190,7 @@ Module Update
         LastVerUpdate = LastVerOriginal.Replace(".", "")
 
         If Len(Trim(LastVerUpdate)) > 1 Then
-            If CInt(LastVerUpdate) > CInt(CurVerUpdate) Then
+            If New Version(LastVerOriginal) > New Version(CurVerOriginal) Then
                 NeedUPD = 1
                 FileListNew = GetNewFile()
                 WNew = GetWathNews()
@@ -226,7 +226,7 @@ Module Update
         FilesNew = Split(ListNewFile, vbCrLf)
         For gg = 0 To UBound(FilesNew)
             FilesNew2 = Split(FilesNew(gg), "|")
-            If Len(Trim(FilesNew2(2))) > 1 AndAlso IsInsideAppPath(Trim(FilesNew2(0))) Then
+            If UBound(FilesNew2) > 1 AndAlso Len(Trim(FilesNew2(2))) > 1 AndAlso IsInsideAppPath(Trim(FilesNew2(0))) Then
                 If InitFileEX(AppPath() + Trim(FilesNew2(0))) = True Then
                     If Trim(GetMD5Checksum(AppPath() + Trim(FilesNew2(0)))) <> Trim(FilesNew2(2)) Then
                         If InStr(LCase(Trim(FilesNew2(0))), LCase("Calvara Registry Fix.exe")) And Not (NeedUpdate = 1) Then

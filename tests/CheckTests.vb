@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text
 Imports WindowsApplication1
 Imports Xunit
 
@@ -33,11 +34,15 @@ Public Class CheckTests
     Sub TheCheckBranches()
         Dim components = {("Calvara Registry Fix.exe", "new"), ("Config.set", "c"), ("Lib\old.dll", "changed"), ("Language\german.vlng", "[UPDATE]")}
         Publish("3.5.0", "", components)
+        ' A line without its MD5 is no component.
+        File.AppendAllText(Folder() & "site/updates.example/download/UPD/LastVerFile.txt", vbCrLf & "Lib\short.dll|About", Encoding.Unicode)
         Assert.Equal({"Available new components!", "Available new components for program. More information on the tab: ""List of downloadable files""",
                      "Last version: 3.5.0", "Lib\old.dll"}, Check())
 
+        ' 3.4.10 is older than 3.5.0, though its digits run longer.
         LocalFile("Lib\old.dll", "changed")
-        Assert.Equal({"Updates not found!", "", "Last version: 3.5.0"}, Check())
+        Publish("3.4.10", "", components)
+        Assert.Equal({"Updates not found!", "", "Last version: 3.4.10"}, Check())
 
         Assert.Equal({"Unable to connect. Check your Internet connection!", "", "Last version: Unknown"}, Check(reachable:=False))
 

@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Net
+Imports System.Text
 Imports System.Windows.Forms
 Imports WindowsApplication1
 Imports Xunit
@@ -42,17 +44,47 @@ Public Class DownloadTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A server on this machine's loopback that answers every request with the start of a larger
+    ''' file and then closes the connection, as a dropped connection does.
+    ''' </summary>
+    Private Function DroppingServer() As WebProxy
+        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Task.Run(Sub()
+                     Do
+                         Using client = listener.AcceptTcpClient(), stream = client.GetStream()
+                             stream.Read(New Byte(4095) {}, 0, 4096)
+                             Dim answer = Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 100000" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & "partial")
+                             stream.Write(answer, 0, answer.Length)
+                         End Using
+                     Loop
+                 End Sub)
+        Return New WebProxy("http://127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port)
+    End Function
+
     <Fact>
-    Sub AComponentTheServerLacksKeepsTheOldFile()
-        Publish("3.5.0", "", {("Lib\old.dll", "changed"), ("Config.set", "c"), ("Uninstall.exe", "u")})
-        File.Delete(Folder() & "site/www.softupdates.example/download/UPD/Lib/old.dll.update")
-        Dim form = CheckThenClick(Function(f) f.LinkLabel1)
-        Try
-            Assert.True(Says(form, Failed))
-            Assert.Equal("old", File.ReadAllText(Folder() & "Lib/old.dll"))
-        Finally
-            CloseUpdater(form)
-        End Try
+    Sub AComponentThatFailsKeepsTheOldFileAndSaysSo()
+        Dim dropping = DroppingServer()
+        ' The server lacks the component, the connection drops midway, or the component's folder is not here.
+        For Each failure In {"lacks", "drops", "no folder"}
+            LocalFile("Lib\old.dll", "old")
+            LocalFile("Lib\old.dll.old", Nothing)
+            Publish("3.5.0", "", {(If(failure = "no folder", "Plugins\new.dll", "Lib\old.dll"), "changed"), ("Config.set", "c"), ("Uninstall.exe", "u")})
+            If failure = "lacks" Then File.Delete(Folder() & "site/www.softupdates.example/download/UPD/Lib/old.dll.update")
+            Dim form = OpenUpdater()
+            Try
+                WaitForCheck(form)
+                If failure = "drops" Then WebRequest.DefaultWebProxy = dropping
+                OnUiLater(Sub() ClickLink(form.LinkLabel1))
+                Assert.True(Says(form, Failed), failure)
+                Assert.Equal("old", File.ReadAllText(Folder() & "Lib/old.dll"))
+                Assert.False(File.Exists(Folder() & "Lib/old.dll.old"), failure)
+            Finally
+                CloseUpdater(form)
+                UseServer()
+            End Try
+        Next
     End Sub
 
     ''' <summary>Answers the Save dialog as a user does: types the file name and presses Save.</summary>
@@ -73,21 +105,24 @@ Public Class DownloadTests
         Directory.CreateDirectory(Folder() & "Saved")
         Dim zip As Func(Of Form13, LinkLabel) = Function(f) f.LinkLabel4
         Dim installer As Func(Of Form13, LinkLabel) = Function(f) f.LinkLabel2
-        ' Served Nothing: the server lacks the file, so the download fails and leaves none.
-        For Each download In {(Link:=zip, Name:="Calvara Registry Fix.zip", Served:="zip"),
-                              (Link:=installer, Name:="Calvara Registry Fix Setup.exe", Served:=CStr(Nothing)),
-                              (Link:=installer, Name:="Calvara Registry Fix Setup.exe", Served:="setup")}
-            Dim target = Folder() & "Saved/" & download.Name
-            If download.Served Is Nothing Then File.Delete(site & download.Name) Else File.WriteAllText(site & download.Name, download.Served)
-            Dim form = CheckThenClick(download.Link)
-            Try
+        ' In one window, as a user retries: Served Nothing, the server lacks the file, so the download
+        ' fails and leaves none; the same download then succeeds.
+        Dim form = OpenUpdater()
+        Try
+            WaitForCheck(form)
+            For Each download In {(Link:=zip, Name:="Calvara Registry Fix.zip", Served:="zip"),
+                                  (Link:=installer, Name:="Calvara Registry Fix Setup.exe", Served:=CStr(Nothing)),
+                                  (Link:=installer, Name:="Calvara Registry Fix Setup.exe", Served:="setup")}
+                Dim target = Folder() & "Saved/" & download.Name
+                If download.Served Is Nothing Then File.Delete(site & download.Name) Else File.WriteAllText(site & download.Name, download.Served)
+                OnUiLater(Sub() ClickLink(download.Link(form)))
                 SaveAs(download.Name, target)
                 Assert.True(Says(form, If(download.Served Is Nothing, Failed, "Download is complete!")), download.Name)
-            Finally
-                CloseUpdater(form)
-            End Try
-            If download.Served Is Nothing Then Assert.False(File.Exists(target)) Else Assert.Equal(download.Served, File.ReadAllText(target))
-        Next
+                If download.Served Is Nothing Then Assert.False(File.Exists(target)) Else Assert.Equal(download.Served, File.ReadAllText(target))
+            Next
+        Finally
+            CloseUpdater(form)
+        End Try
     End Sub
 
     <Fact>
