@@ -39,8 +39,9 @@ Module Server
             Dim file = Path.GetFullPath(Path.Combine(root, url.Host, Uri.UnescapeDataString(url.AbsolutePath).TrimStart("/"c)))
             Dim found = file.StartsWith(root & Path.DirectorySeparatorChar) AndAlso IO.File.Exists(file)
             Dim body = If(found, IO.File.ReadAllBytes(file), Encoding.ASCII.GetBytes("Not found"))
+            ' Mono reads a proxy's answer for Proxy-Connection, so both headers say that the connection ends.
             Dim head = Encoding.ASCII.GetBytes("HTTP/1.1 " & If(found, "200 OK", "404 Not Found") & vbCrLf &
-                                               "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                                               "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & "Proxy-Connection: close" & vbCrLf & vbCrLf)
             Try
                 stream.Write(head, 0, head.Length)
                 If request(0) <> "HEAD" Then stream.Write(body, 0, body.Length)
