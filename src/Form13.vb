@@ -638,14 +638,12 @@ Public Class Form13
         T77 = Nothing
     End Sub
     Public Sub CheckUPD()
-        Dim CurAVer As String = ""
         Dim LastVer As String = ""
         Dim TmpListNewFile As String = ""
         On Error Resume Next
         Dim currentversion As FileVersionInfo = FileVersionInfo.GetVersionInfo(AppPath() & FileGeneralFile)
         CurVerOriginal = currentversion.ProductMajorPart & "." & currentversion.ProductMinorPart & "." & currentversion.ProductPrivatePart
         LastVerOriginal = GetLastVer()
-        CurAVer = CurVerOriginal.Replace(".", "")
         LastVer = LastVerOriginal.Replace(".", "")
         If Len(Trim(LastVer)) > 1 Then
             If New Version(LastVerOriginal) > New Version(CurVerOriginal) Then

@@ -176,7 +176,6 @@ Module Update
     End Sub
 
     Public Sub CheckUPD()
-        Dim CurVerUpdate As String = ""
         Dim LastVerUpdate As String = ""
         Dim FileListNew As String = ""
         On Error Resume Next
@@ -186,7 +185,6 @@ Module Update
         CurVerOriginal = fv.ProductMajorPart & "." & fv.ProductMinorPart & "." & fv.ProductPrivatePart
 
         LastVerOriginal = GetLastVer()
-        CurVerUpdate = CurVerOriginal.Replace(".", "")
         LastVerUpdate = LastVerOriginal.Replace(".", "")
 
         If Len(Trim(LastVerUpdate)) > 1 Then
