@@ -203,16 +203,14 @@ Public Class Form13
 
         If Convert.ToInt32(Val(GetOSv)) >= 6 Then
             TabControl1.SelectedIndex = 1
-            Dim MM As Object
-            MM = Nothing
-            MM = ListView1.Parent
+            Dim ListParent As Control = ListView1.Parent
             ListView1.Parent = Nothing
-            ListView1.Parent = MM
+            ListView1.Parent = ListParent
             TabControl1.SelectedIndex = 0
             SetWindowTheme(ListView1.Handle, "explorer", Nothing)
-            Dim extStyle As Integer = SendMessage(ListView1.Handle, 4151, 0, 0)
-            extStyle = extStyle Or 32 Or 65536
-            SendMessage(ListView1.Handle, 4150, 0, extStyle)
+            Dim extStyle As Integer = SendMessage(ListView1.Handle, LVM_GETEXTENDEDLISTVIEWSTYLE, 0, 0)
+            extStyle = extStyle Or LVS_EX_FULLROWSELECT Or LVS_EX_DOUBLEBUFFER
+            SendMessage(ListView1.Handle, LVM_SETEXTENDEDLISTVIEWSTYLE, 0, extStyle)
         End If
 
         ProgLoadComplete = 7

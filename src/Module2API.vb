@@ -113,7 +113,7 @@ Module Module2API
         On Error Resume Next
         ' lParam packs x into the low word and y into the high word. Multiplying by &H10000 shifts
         ' y up 16 bits, so x=80 and y=60 give 60*65536+80 = 3932240.
-        Dim sp As Integer = (y * LVS_EX_DOUBLEBUFFER) + (x And &HFFFF)
+        Dim sp As Integer = (y * &H10000) + (x And &HFFFF)
         ' &H1035 is LVM_FIRST + 53, the icon-spacing message.
         SendMessage(LView.Handle, &H1035, 0, sp)
     End Sub
