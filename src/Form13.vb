@@ -337,7 +337,6 @@ Public Class Form13
                     AllFileSizeWeb = AllFileSizeWeb + fileL
                 Else
                     FileListToDownload(i) = "No_init_file_size"
-                    AllFileSizeWeb = AllFileSizeWeb + 0
                 End If
 
             Next
@@ -368,7 +367,6 @@ Public Class Form13
                     AllFileSizeWeb = AllFileSizeWeb + fileL
                 Else
                     FileListToDownload(i) = "No_init_file_size"
-                    AllFileSizeWeb = AllFileSizeWeb + 0
                 End If
 
             Next

@@ -11,7 +11,6 @@ Module Iniwork
     Public Sub writeINI(ByVal sINIFile As String, ByVal sSection As String, ByVal sKey As String, ByVal sValue As String)
         On Error Resume Next
         Dim i As Integer
-        Dim tValue As String
         Dim tStream As System.IO.StreamWriter
         ' Opening in append mode and closing creates a missing file with a UTF-16 byte order mark,
         ' so later profile writes stay Unicode. An existing file gets nothing appended.
@@ -21,8 +20,7 @@ Module Iniwork
         For i = 1 To Len(sValue)
             If Mid(sValue, i, 1) = vbCr Or Mid(sValue, i, 1) = vbLf Then Mid(sValue, i) = " "
         Next
-        tValue = sValue
-        i = WritePrivateProfileStringW(New String(sSection.ToCharArray), New String(sKey.ToCharArray), New String(tValue.ToCharArray), New String(sINIFile.ToCharArray))
+        i = WritePrivateProfileStringW(New String(sSection.ToCharArray), New String(sKey.ToCharArray), New String(sValue.ToCharArray), New String(sINIFile.ToCharArray))
     End Sub
     Public Function sGetINI(ByVal sINIFile As String, ByVal sSection As String, ByVal sKey As String, ByVal sdefault As String) As String
         On Error Resume Next

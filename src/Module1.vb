@@ -29,10 +29,7 @@ Module Module1
     End Function
 
     Public Function GetOSv() As String
-        Dim tmpV As String
-        tmpV = CStr(6)
-        tmpV = My.Computer.Info.OSVersion
-        Return tmpV
+        Return My.Computer.Info.OSVersion
     End Function
 
     ''' <summary>
