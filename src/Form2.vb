@@ -57,8 +57,6 @@ Public Class Form2
             ElseIf CurLang <> "Ukrainian" Then
                 CurLang = "English [Default]"
             End If
-            ProgLoadComplete = 0
-            ProgLoadComplete = 7
             ' The Update section stores the item text as shown. Each tool section stores its own
             ' name for the language, which Form2_Load converts back.
             writeINI(AppPath() & ConfPatch, "Update", "Language", ComboBox6.Items(ComboBox6.SelectedIndex).ToString)
