@@ -33,7 +33,7 @@ Module Update
     Public Function GetLastVer() As String
         Try
             Dim webURL As String = "http://updates.example/download/UPD/LastVer.txt"
-            Dim myRequest As HttpWebRequest = DirectCast(HttpWebRequest.Create(webURL.ToString()), HttpWebRequest)
+            Dim myRequest As HttpWebRequest = DirectCast(HttpWebRequest.Create(webURL), HttpWebRequest)
             myRequest.Timeout = 5000
             Dim myResponse As HttpWebResponse = DirectCast(myRequest.GetResponse(), HttpWebResponse)
             Dim myReader As Stream = myResponse.GetResponseStream()
@@ -66,7 +66,7 @@ Module Update
                 Case Else
                     webURL = "http://updates.example/download/UPD/LastVerNews.txt"
             End Select
-            Dim myRequest As HttpWebRequest = DirectCast(HttpWebRequest.Create(webURL.ToString()), HttpWebRequest)
+            Dim myRequest As HttpWebRequest = DirectCast(HttpWebRequest.Create(webURL), HttpWebRequest)
             Dim myResponse As HttpWebResponse = DirectCast(myRequest.GetResponse(), HttpWebResponse)
             Dim myReader As Stream = myResponse.GetResponseStream()
             Dim buffer As Byte() = New Byte(100000) {}
@@ -97,7 +97,7 @@ Module Update
                 Case Else
                     webURL = "http://updates.example/download/UPD/LastVerFile.txt"
             End Select
-            Dim myRequest As HttpWebRequest = DirectCast(HttpWebRequest.Create(webURL.ToString()), HttpWebRequest)
+            Dim myRequest As HttpWebRequest = DirectCast(HttpWebRequest.Create(webURL), HttpWebRequest)
             Dim myResponse As HttpWebResponse = DirectCast(myRequest.GetResponse(), HttpWebResponse)
             Dim myReader As Stream = myResponse.GetResponseStream()
             Dim buffer As Byte() = New Byte(100000) {}
@@ -120,15 +120,15 @@ Module Update
     Public Function ByteArrayToString(ByVal bytArray As Byte()) As String
         On Error Resume Next
 
-        Dim XXX As String = System.Text.Encoding.Unicode.GetString(bytArray)
-        XXX = Replace(XXX, Chr(0), "")
-        If Asc(Mid(XXX, Len(XXX), 1)) = 63 Then
-            XXX = Left(XXX, Len(XXX) - 1)
+        Dim Decoded As String = System.Text.Encoding.Unicode.GetString(bytArray)
+        Decoded = Replace(Decoded, Chr(0), "")
+        If Asc(Mid(Decoded, Len(Decoded), 1)) = 63 Then
+            Decoded = Left(Decoded, Len(Decoded) - 1)
         End If
-        If Asc(Mid(XXX, 1, 1)) = 63 Then
-            XXX = Right(XXX, Len(XXX) - 1)
+        If Asc(Mid(Decoded, 1, 1)) = 63 Then
+            Decoded = Right(Decoded, Len(Decoded) - 1)
         End If
-        ByteArrayToString = Trim(XXX)
+        ByteArrayToString = Trim(Decoded)
     End Function
     Public Function GetMD5Checksum(ByVal filePath As String) As String
         Try
