@@ -5,10 +5,10 @@ Imports System.Windows.Forms
 Public Class Form13
     Private theResponse As HttpWebResponse
     Public writeStream As FileStream
-    Dim T77 As Threading.Thread = Nothing
-    Private sc77 As System.Threading.SynchronizationContext
-    Dim T771 As Threading.Thread = Nothing
-    Private sc771 As System.Threading.SynchronizationContext
+    Dim CheckThread As Threading.Thread = Nothing
+    Private CheckContext As System.Threading.SynchronizationContext
+    Dim DownloadThread As Threading.Thread = Nothing
+    Private DownloadContext As System.Threading.SynchronizationContext
     Private FToSave As String
     Private FileListToDownload(0) As String
     Private ErrDownload As Integer = 0
@@ -45,13 +45,13 @@ Public Class Form13
                 End If
             End If
         End If
-        If Not T77 Is Nothing Then
-            T77.Abort()
-            T77 = Nothing
+        If Not CheckThread Is Nothing Then
+            CheckThread.Abort()
+            CheckThread = Nothing
         End If
-        If Not T771 Is Nothing Then
-            T771.Abort()
-            T771 = Nothing
+        If Not DownloadThread Is Nothing Then
+            DownloadThread.Abort()
+            DownloadThread = Nothing
         End If
 
         My.Computer.FileSystem.DeleteFile(AppPath() & "Calvara Registry Fix.exe.old")
@@ -230,7 +230,7 @@ Public Class Form13
             ProgressBar1.Style = ProgressBarStyle.Marquee
         End If
 
-        sc771 = System.Threading.SynchronizationContext.Current
+        DownloadContext = System.Threading.SynchronizationContext.Current
 
         Label1.Text = LanguageBD(388)
 
@@ -239,10 +239,10 @@ Public Class Form13
         For i = 0 To ListView1.Items.Count - 1
             FileListToDownload(i) = ListView1.Items.Item(i).Text
         Next
-        If IsNothing(T771) Then
-            T771 = New Threading.Thread(AddressOf vThreads771)
-            T771.IsBackground = True
-            T771.Start()
+        If IsNothing(DownloadThread) Then
+            DownloadThread = New Threading.Thread(AddressOf RunDownloadThread)
+            DownloadThread.IsBackground = True
+            DownloadThread.Start()
         End If
 
     End Sub
@@ -259,11 +259,11 @@ Public Class Form13
         LastVerOriginal = ""
         Timer2.Enabled = False
 
-        sc77 = System.Threading.SynchronizationContext.Current
-        If IsNothing(T77) Then
-            T77 = New Threading.Thread(AddressOf vThreads77)
-            T77.IsBackground = True
-            T77.Start()
+        CheckContext = System.Threading.SynchronizationContext.Current
+        If IsNothing(CheckThread) Then
+            CheckThread = New Threading.Thread(AddressOf RunCheckThread)
+            CheckThread.IsBackground = True
+            CheckThread.Start()
         End If
 
     End Sub
@@ -283,16 +283,16 @@ Public Class Form13
             Label4.Visible = False
             Label5.Visible = False
             NeedReplaceApp = 0
-            sc771 = System.Threading.SynchronizationContext.Current
+            DownloadContext = System.Threading.SynchronizationContext.Current
             TypeOfUPD = 1
             Label1.Text = LanguageBD(388)
             ReDim FileListToDownload(0)
             FileListToDownload(0) = "http://www.softupdates.example/Download/Calvara%20Registry%20Fix%20Setup.exe"
 
-            If IsNothing(T771) Then
-                T771 = New Threading.Thread(AddressOf vThreads771)
-                T771.IsBackground = True
-                T771.Start()
+            If IsNothing(DownloadThread) Then
+                DownloadThread = New Threading.Thread(AddressOf RunDownloadThread)
+                DownloadThread.IsBackground = True
+                DownloadThread.Start()
             End If
         End If
 
@@ -318,7 +318,7 @@ Public Class Form13
         Return fileL
 
     End Function
-    Private Sub vThreads771(ByVal stateInfo As Object)
+    Private Sub RunDownloadThread(ByVal stateInfo As Object)
         On Error Resume Next
         AllFileSizeWeb = 0
         nRead = 0
@@ -441,7 +441,7 @@ Public Class Form13
             Me.Invoke(DlCmplt, New Object() {False})
 
         End If
-        T771 = Nothing
+        DownloadThread = Nothing
     End Sub
     Private Function IsInsideAppFolder(ByVal relName As String) As Boolean
         Try
@@ -580,16 +580,16 @@ Public Class Form13
             Label4.Visible = False
             Label5.Visible = False
             NeedReplaceApp = 0
-            sc771 = System.Threading.SynchronizationContext.Current
+            DownloadContext = System.Threading.SynchronizationContext.Current
             TypeOfUPD = 1
             Label1.Text = LanguageBD(388)
             ReDim FileListToDownload(0)
             FileListToDownload(0) = "http://www.softupdates.example/Download/Calvara%20Registry%20Fix.zip"
 
-            If IsNothing(T771) Then
-                T771 = New Threading.Thread(AddressOf vThreads771)
-                T771.IsBackground = True
-                T771.Start()
+            If IsNothing(DownloadThread) Then
+                DownloadThread = New Threading.Thread(AddressOf RunDownloadThread)
+                DownloadThread.IsBackground = True
+                DownloadThread.Start()
             End If
 
         End If
@@ -628,10 +628,10 @@ Public Class Form13
         Process.GetCurrentProcess().Kill()
 
     End Sub
-    Private Sub vThreads77(ByVal stateInfo As Object)
+    Private Sub RunCheckThread(ByVal stateInfo As Object)
         On Error Resume Next
         CheckUPD()
-        T77 = Nothing
+        CheckThread = Nothing
     End Sub
     Public Sub CheckUPD()
         Dim LastVer As String = ""

@@ -10,8 +10,8 @@ Imports System.Text
 Module Update
     Private version As String
     Public FormUPDloadType As Integer = 0 '0 - default, 1 - Startup
-    Private T77 As System.Threading.Thread = Nothing
-    Private sc77 As System.Threading.SynchronizationContext
+    Private CheckThread As System.Threading.Thread = Nothing
+    Private CheckContext As System.Threading.SynchronizationContext
     Public START_AUTO As Integer = 0
     Public ShowUPDwindow As Integer = 0
     Public curstateWindows As Integer = 0
@@ -161,18 +161,18 @@ Module Update
         CurVerOriginal = ""
         LastVerOriginal = ""
 
-        sc77 = System.Threading.SynchronizationContext.Current
-        If IsNothing(T77) = True Then
-            T77 = New System.Threading.Thread(AddressOf vThreads77)
-            T77.IsBackground = True
-            T77.Start()
+        CheckContext = System.Threading.SynchronizationContext.Current
+        If IsNothing(CheckThread) = True Then
+            CheckThread = New System.Threading.Thread(AddressOf RunCheckThread)
+            CheckThread.IsBackground = True
+            CheckThread.Start()
         End If
 
     End Function
-    Private Sub vThreads77(ByVal stateInfo As Object)
+    Private Sub RunCheckThread(ByVal stateInfo As Object)
         On Error Resume Next
         CheckUPD()
-        T77 = Nothing
+        CheckThread = Nothing
     End Sub
 
     Public Sub CheckUPD()
