@@ -91,20 +91,20 @@ Module Module2API
 
     Public Function GetSpecialFolderPath(ByVal aSpecialFolder As Folder) As String
         On Error Resume Next
-        Dim ByteArray As String = Space(260)
+        Dim PathBuffer As String = Space(260)
         Dim Temp As Integer
         ' Passing Nothing gives 0 for the owner, the token and the flags. Flags of 0 ask for the
         ' folder's current path.
-        Temp = SHELL32_GetFolderPath(Nothing, aSpecialFolder, Nothing, Nothing, ByteArray)
+        Temp = SHELL32_GetFolderPath(Nothing, aSpecialFolder, Nothing, Nothing, PathBuffer)
         ' SHGetFolderPath returns 0 on success. Any other result yields an empty string.
         If Temp <> False Then
             GetSpecialFolderPath = ""
         Else
-            Temp = InStr(ByteArray, Chr(0))
+            Temp = InStr(PathBuffer, Chr(0))
             If Temp > 0 Then
-                GetSpecialFolderPath = Microsoft.VisualBasic.Left(ByteArray, Temp - 1)
+                GetSpecialFolderPath = Microsoft.VisualBasic.Left(PathBuffer, Temp - 1)
             Else
-                GetSpecialFolderPath = ByteArray
+                GetSpecialFolderPath = PathBuffer
             End If
         End If
     End Function
